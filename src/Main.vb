@@ -312,7 +312,7 @@ Module Main
             ' IE6対応
             '------------
             ' アドレスバー"ComboBoxEx32"
-            If GetIEVersion() = 8 Then
+            If GetIEVersion() > 7 Then
                 ' IE8対応
                 strAddressBand = "Address Band Root"
                 strEmpty = vbNullString
@@ -343,9 +343,10 @@ Module Main
         Try
             Dim reg As Microsoft.Win32.RegistryKey
             ' レジストリ取得
-            reg = Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Internet Explorer")
+            reg = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Internet Explorer")
             ' IEのバージョン
-            GetIEVersion = Left(reg.GetValue("Version"), 1)
+            GetIEVersion = Split(reg.GetValue("Version"), ".")(0)
+            reg.Close()
         Catch e As Exception
             GetIEVersion = 0
         End Try

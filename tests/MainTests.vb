@@ -96,6 +96,7 @@ Public Class MainTests
     <InlineData("6.0", "ComboBoxEx32|ComboBox")>
     <InlineData("7.0", "Address Band Root|ComboBoxEx32|ComboBox")>
     <InlineData("8.0", "Address Band Root")>
+    <InlineData("9.0", "Address Band Root")>
     Public Sub Main_SavesThePageOfInternetExplorerInFront(ByVal strVersion As String, ByVal strBands As String)
         Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Internet Explorer").SetValue("Version", strVersion)
         Dim lstWindows As New List(Of String) From {"1" & vbTab & "0" & vbTab & "IEFrame" & vbTab & "Example <1> - Microsoft Internet Explorer"}

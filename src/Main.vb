@@ -360,16 +360,18 @@ Module Main
         ' レジストリへ書き込み
         '-------------------------------------------------------
         Dim reg As Microsoft.Win32.RegistryKey
-        reg = Registry.LocalMachine.CreateSubKey(pstrRegPath)
+        reg = Registry.CurrentUser.CreateSubKey(pstrRegPath)
         reg.SetValue(strKey, strValue)
+        reg.Close()
     End Sub
     Public Function GetRegistry(ByVal strKey As String) As String
         '-------------------------------------------------------
         ' レジストリから読み込み
         '-------------------------------------------------------
         Dim reg As Microsoft.Win32.RegistryKey
-        reg = Registry.LocalMachine.CreateSubKey(pstrRegPath)
-        Return reg.GetValue(strKey)
+        reg = Registry.CurrentUser.CreateSubKey(pstrRegPath)
+        GetRegistry = reg.GetValue(strKey)
+        reg.Close()
     End Function
 #End Region
 

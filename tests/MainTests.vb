@@ -9,6 +9,8 @@ Public Class MainTests
     Shared Sub New()
         'マシンのレジストリには触れない
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()))
+        'HKCU は Mono では ~/.mono/registry にある。その場所を一時フォルダに向ける
+        Type.GetType("Microsoft.Win32.KeyHandler").GetField("user_store", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()))
     End Sub
 
     Public Sub New()
@@ -77,6 +79,8 @@ Public Class MainTests
             frm.btnCancel.PerformClick()
         End Using
         Assert.Equal({"/new", "1", "0"}, {GetRegistry("SaveFolder"), GetRegistry("ShowDialog"), GetRegistry("CreateFolder")})
+        '設定はユーザーごと (HKLM は管理者でないと書けない)
+        Assert.Null(Microsoft.Win32.Registry.LocalMachine.OpenSubKey(pstrRegPath))
     End Sub
 
     <Fact>

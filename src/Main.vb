@@ -219,10 +219,14 @@ Module Main
             Select Case Err.Number
                 Case -2147221163, 429
                     MsgBox("このページは画像が保存できない可能性があります", MsgBoxStyle.Exclamation, pstrTitle)
-                    Dim wc As New System.Net.WebClient()
-                    'WebからHTMLのみを取得する
-                    wc.DownloadFile(strUrl, System.Windows.Forms.Application.StartupPath + "\Temp.htm")
-                    EternalWeb("file://" + System.Windows.Forms.Application.StartupPath + "\Temp.htm", strFileName, False, blnCreateFolder)
+                    Try
+                        Dim wc As New System.Net.WebClient()
+                        'WebからHTMLのみを取得する
+                        wc.DownloadFile(strUrl, System.Windows.Forms.Application.StartupPath + "\Temp.htm")
+                        EternalWeb("file://" + System.Windows.Forms.Application.StartupPath + "\Temp.htm", strFileName, False, blnCreateFolder)
+                    Catch
+                        MsgBox("このページは保存できません", MsgBoxStyle.Critical, pstrTitle)
+                    End Try
                 Case Else
                     MsgBox("このページは保存できません", MsgBoxStyle.Critical, pstrTitle)
             End Select
@@ -391,9 +395,10 @@ Module Main
         Dim strCurrentVer As String
         Dim strNewVer As String
         Dim dsVersionData As DataSet
-        Dim objXmlReader As XmlTextReader
+        Dim objXmlReader As XmlTextReader = Nothing
         Dim exeProcess As System.Diagnostics.Process
         Dim wc As WebClient
+        Dim verNew As Version = Nothing
 
         If GetRegistry("VersionCheckDate") = "" Then
             SetRegistry("VersionCheckDate", Now.ToString("yyyyMMdd"))
@@ -410,14 +415,15 @@ Module Main
                 dsVersionData = New DataSet
                 objXmlReader = New XmlTextReader(strXmlPath)
                 dsVersionData.ReadXml(objXmlReader)
-                objXmlReader.Close()
                 strNewVer = dsVersionData.Tables(0).Rows(0).Item("Version")
             Catch
                 strNewVer = "0"
+            Finally
+                If Not objXmlReader Is Nothing Then objXmlReader.Close()
             End Try
 
             ' バージョンの比較をする
-            If strNewVer > strCurrentVer Then
+            If Version.TryParse(strNewVer, verNew) AndAlso verNew > New Version(strCurrentVer) Then
                 Try
                     ' Updaterの更新
                     wc = New WebClient

@@ -140,9 +140,6 @@ Module Main
             pstrFileName = Replace(pstrFileName, "|", "")
             intEditHdl = GetEditHdl(intHdl)
             strEdit = GetWindowText(intEditHdl)
-            If strEdit = strEdit Then
-                strEdit = strEdit
-            End If
             pstrUrl = strEdit
             If GetRegistry("ShowDialog") = "1" Then
                 EternalWeb(strEdit, pstrFileName, True, False)

@@ -58,7 +58,6 @@ Module Main
         ' ヘルプバー
         Dim hFrame As Integer           ' 現在表示されているフレーム
         Dim hHelpBar As Integer         ' ヘルプバー
-        Dim strEmpty As String
         Dim strWorkerW As String
         Dim strReBarWindow32 As String
         Dim strAddressBand As String
@@ -66,11 +65,9 @@ Module Main
 
         hFrame = 2628632
         strWorkerW = "WorkerW"
-        strEmpty = vbNullString
-        hHelpBar = FindWindowEx(hFrame, 0&, strWorkerW, strEmpty)
+        hHelpBar = FindWindowEx(hFrame, 0&, strWorkerW, vbNullString)
         strReBarWindow32 = "ReBarWindow32"
-        strEmpty = vbNullString
-        hHelpBar = FindWindowEx(hHelpBar, 0&, strReBarWindow32, strEmpty)
+        hHelpBar = FindWindowEx(hHelpBar, 0&, strReBarWindow32, vbNullString)
         '------------
         ' IE8対応
         '------------
@@ -78,12 +75,10 @@ Module Main
 
             ' アドレスバー "Address Band Root"
             strAddressBand = "Address Band Root"
-            strEmpty = vbNullString
-            hHelpBar = FindWindowEx(hHelpBar, 0&, strAddressBand, strEmpty)
+            hHelpBar = FindWindowEx(hHelpBar, 0&, strAddressBand, vbNullString)
         End If
         strEdit = "Edit"
-        strEmpty = vbNullString
-        hHelpBar = FindWindowEx(hHelpBar, 0&, strEdit, strEmpty)
+        hHelpBar = FindWindowEx(hHelpBar, 0&, strEdit, vbNullString)
     End Sub
 #End Region
 
@@ -283,31 +278,25 @@ Module Main
         Dim strComboBox As String
         Dim strComboBoxEx32 As String
         Dim strEdit As String
-        Dim strEmpty As String
 
 
         strWorkerW = "WorkerW"
-        strEmpty = vbNullString
-        intHdl = FindWindowEx(intIEHdl, 0&, strWorkerW, strEmpty)
+        intHdl = FindWindowEx(intIEHdl, 0&, strWorkerW, vbNullString)
         strReBarWindow32 = "ReBarWindow32"
-        strEmpty = vbNullString
-        intHdl = FindWindowEx(intHdl, 0&, strReBarWindow32, strEmpty)
+        intHdl = FindWindowEx(intHdl, 0&, strReBarWindow32, vbNullString)
         If GetIEVersion() = 7 Then
             '------------
             ' IE7対応
             '------------
             ' アドレスバー "Address Band Root"
             strAddressBand = "Address Band Root"
-            strEmpty = vbNullString
-            intHdl = FindWindowEx(intHdl, 0&, strAddressBand, strEmpty)
+            intHdl = FindWindowEx(intHdl, 0&, strAddressBand, vbNullString)
             ' ComboBoxEx32
             strComboBoxEx32 = "ComboBoxEx32"
-            strEmpty = vbNullString
-            intHdl = FindWindowEx(intHdl, 0&, strComboBoxEx32, strEmpty)
+            intHdl = FindWindowEx(intHdl, 0&, strComboBoxEx32, vbNullString)
             ' ComboBox
             strComboBox = "ComboBox"
-            strEmpty = vbNullString
-            intHdl = FindWindowEx(intHdl, 0&, strComboBox, strEmpty)
+            intHdl = FindWindowEx(intHdl, 0&, strComboBox, vbNullString)
         Else
             '------------
             ' IE6対応
@@ -316,21 +305,17 @@ Module Main
             If GetIEVersion() > 7 Then
                 ' IE8対応
                 strAddressBand = "Address Band Root"
-                strEmpty = vbNullString
-                intHdl = FindWindowEx(intHdl, 0&, strAddressBand, strEmpty)
+                intHdl = FindWindowEx(intHdl, 0&, strAddressBand, vbNullString)
             Else
                 strComboBoxEx32 = "ComboBoxEx32"
-                strEmpty = vbNullString
-                intHdl = FindWindowEx(intHdl, 0&, strComboBoxEx32, strEmpty)
+                intHdl = FindWindowEx(intHdl, 0&, strComboBoxEx32, vbNullString)
                 ' ComboBox
                 strComboBox = "ComboBox"
-                strEmpty = vbNullString
-                intHdl = FindWindowEx(intHdl, 0&, strComboBox, strEmpty)
+                intHdl = FindWindowEx(intHdl, 0&, strComboBox, vbNullString)
             End If
         End If
         strEdit = "Edit"
-        strEmpty = vbNullString
-        intHdl = FindWindowEx(intHdl, 0&, strEdit, strEmpty)
+        intHdl = FindWindowEx(intHdl, 0&, strEdit, vbNullString)
         GetEditHdl = intHdl
 
     End Function

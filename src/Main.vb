@@ -101,9 +101,7 @@ Module Main
         End If
 
         Try
-            Dim del As Boolean
-            del = System.IO.File.Exists(pstrUpdaterPath)
-            If del Then
+            If System.IO.File.Exists(pstrUpdaterPath) Then
                 'ファイルが存在している場合
                 Kill(pstrUpdaterPath)
             End If
